@@ -46,6 +46,7 @@ Public Class FTDuplicatesManager
     End Property
 
     Public Enum eUsrSelection
+        eIgnore = 1
         usrMergeItems = 2
         usrLeaveExistingItem = 3
         usrLeaveReceivedItem = 4 ' Delete existing item and copy received item
@@ -325,10 +326,10 @@ Public Class FTDuplicatesManager
 
             ' The COM references are released whether or not disposing is True.
             If Not FTDuplicatesManager._updFolder Is Nothing Then
-                Marshal.ReleaseComObject(FTDuplicatesManager._updFolder)
+                If Marshal.IsComObject(FTDuplicatesManager._updFolder) Then Marshal.ReleaseComObject(FTDuplicatesManager._updFolder)
             End If
 
-            Marshal.ReleaseComObject(FTDuplicatesManager._rdoSession)
+            If Marshal.IsComObject(FTDuplicatesManager._rdoSession) Then Marshal.ReleaseComObject(FTDuplicatesManager._rdoSession)
         End If
 
         Me.disposedValue = True

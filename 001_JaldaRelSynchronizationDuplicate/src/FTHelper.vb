@@ -56,7 +56,7 @@ Friend Class FTHelper
     ''' </summary>
     Private Declare Function GetLocaleInfo Lib "KERNEL32" Alias "GetLocaleInfoA" (ByVal Locale As Integer, _
                                       ByVal LCType As Integer, _
-                                      ByRef lpLCData As String, _
+                                      ByVal lpLCData As String, _
                                       ByVal cchData As Integer) As Integer
 
 End Class

@@ -7,7 +7,7 @@ Partial Friend Class FTLib4Dups
     ''' MessageClass. oItem is late-bound, so a member the item does not have raises at run time and
     ''' lands in the outer Catch.
     ''' </summary>
-    Private Sub GetFilter(ByVal oItem As Object, ByVal Filter As Redemption.TableFilter)
+    Private Sub GetFilter(ByVal oItem As Object, ByRef Filter As Redemption.TableFilter)
 
         Try
             Dim flt As Object = Nothing, rst As Object = Nothing

@@ -59,13 +59,13 @@ Partial Friend Class FTLib4Dups
                 PropID = ReceivedItem.GetIDsFromNames("{00020329-0000-0000-C000-000000000046}", "Lib4Dups_LinkToOriginal_" & iCount) + 30
                 oUtil.HrSetOneProp(ReceivedItem.MAPIOBJECT, PropID, Item.EntryID, True)
             Next
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolder)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oItemsFilter)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oItems)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oFolder) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oFolder)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oItemsFilter) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oItemsFilter)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oItems) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oItems)
             oUtil.Cleanup()
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oUtil)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestrictionList)
-            System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestriction)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oUtil) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUtil)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRestrictionList) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestrictionList)
+            If System.Runtime.InteropServices.Marshal.IsComObject(oRestriction) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestriction)
             Return 9
         Catch ex As Exception
             FTErrorLogger.Log(ex)

@@ -70,10 +70,10 @@ Partial Friend Class FTLib4Dups
                 If foundItemsList.Count > 0 Then
                     Res = INF_IDENTICAL
                 End If
-                Marshal.ReleaseComObject(tf)
-                Marshal.ReleaseComObject(rItems)
-                Marshal.ReleaseComObject(f)
-                Marshal.ReleaseComObject(itemTable)
+                If Marshal.IsComObject(tf) Then Marshal.ReleaseComObject(tf)
+                If Marshal.IsComObject(rItems) Then Marshal.ReleaseComObject(rItems)
+                If Marshal.IsComObject(f) Then Marshal.ReleaseComObject(f)
+                If Marshal.IsComObject(itemTable) Then Marshal.ReleaseComObject(itemTable)
                 Return CShort(Res)
             End If
         Catch ex As Exception

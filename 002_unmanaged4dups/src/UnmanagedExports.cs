@@ -1,4 +1,5 @@
 using System.Runtime.InteropServices;
+using RGiesecke.DllExport;
 using JaldaRel.Synchronization.DuplicateManagement;
 
 namespace unmanaged4dups
@@ -7,6 +8,7 @@ namespace unmanaged4dups
     {
         static FTDuplicatesManager _manager = new FTDuplicatesManager();
 
+        [DllExport(CallingConvention = CallingConvention.StdCall)]
         static void Logon([MarshalAs(UnmanagedType.BStr)] string appName,
             [MarshalAs(UnmanagedType.BStr)] string logPath,
             [MarshalAs(UnmanagedType.IUnknown)] object hiddenFolder,
@@ -26,6 +28,7 @@ namespace unmanaged4dups
             }
         }
 
+        [DllExport(CallingConvention = CallingConvention.StdCall)]
         static short Merge([MarshalAs(UnmanagedType.IUnknown)] object receivedItem
             , [MarshalAs(UnmanagedType.IUnknown)] object existingItem
             , [MarshalAs(UnmanagedType.BStr)] string sIdentificator
@@ -41,6 +44,7 @@ namespace unmanaged4dups
             }
         }
 
+        [DllExport(CallingConvention = CallingConvention.StdCall)]
         static short FindDuplicates(
             [MarshalAs(UnmanagedType.IUnknown)] object receivedItem,
             out System.Array aFoundRDOItems,
@@ -62,6 +66,7 @@ namespace unmanaged4dups
             }
         }
 
+        [DllExport(CallingConvention = CallingConvention.StdCall)]
         static short ProceedDuplicates([MarshalAs(UnmanagedType.IUnknown)] object receivedItem
             , object[] aItemsOnPC
             , [MarshalAs(UnmanagedType.BStr)] string sIdentificator
