@@ -122,7 +122,7 @@ Partial Friend Class FTLib4Dups
                                         rst.lpProp = sEmailAddress
                                         rst = upperflt.add(Redemption.RestrictionKind.RES_CONTENT)
                                         rst.ulFuzzyLevel = Redemption.ContentFuzzyLevel.FL_IGNORECASE
-                                        rst.ulPropTag = (oItem.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", &H80A4S) + &H1ES)
+                                        rst.ulPropTag = (oItem.GetIDsFromNames("{00062004-0000-0000-C000-000000000046}", &H80A3S) + &H1ES)
                                         rst.lpProp = sEmailAddress
                                     End If
                                 Next

@@ -88,9 +88,10 @@ Public Class RDOFolders
         End Get
     End Property
 
-    ''' <summary>The subfolder with this name, ignoring case, or Nothing.</summary>
-    Public Function Item(Name As String) As RDOFolder
-        Return _folder.SubFolders.Find(Function(f) StrComp(f.Name, Name, CompareMethod.Text) = 0)
+    ''' <summary>The subfolder at this 1-based index, or with this name (ignoring case), or Nothing.</summary>
+    Public Function Item(Index As Object) As RDOFolder
+        If Not TypeOf Index Is String Then Return _folder.SubFolders(CInt(Index) - 1)
+        Return _folder.SubFolders.Find(Function(f) StrComp(f.Name, CStr(Index), CompareMethod.Text) = 0)
     End Function
 
     ''' <summary>Type is an rdoDefaultFolders value; it gives the new folder's DefaultItemType.</summary>
