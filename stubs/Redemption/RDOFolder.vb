@@ -148,10 +148,7 @@ Public Class RDOItems
 
     ''' <summary>A new item of the type that fits the message class; it enters the folder when saved.</summary>
     Public Function Add(Optional MessageClass As String = "IPM.Note") As RDOMail
-        Dim item As RDOMail = RDOMail.Create(MessageClass)
-        item.MessageClass = MessageClass
-        item.Parent = _folder
-        Return item
+        Return RDOMail.Create(MessageClass, _folder)
     End Function
 
     Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator

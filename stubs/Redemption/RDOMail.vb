@@ -8,18 +8,23 @@ Public Class RDOMail
     Private _recurrence As RDORecurrencePattern
 
     Public ReadOnly Property EntryID As String
-    Public Property Parent As RDOFolder
+    Public ReadOnly Property Parent As RDOFolder
 
-    Friend Shared Function Create(messageClass As String) As RDOMail
+    ''' <summary>A new, unsaved item of the type that fits the message class.</summary>
+    Friend Shared Function Create(messageClass As String, folder As RDOFolder) As RDOMail
+        Dim item As RDOMail
         Select Case messageClass
-            Case "IPM.Appointment" : Return New RDOAppointmentItem()
-            Case "IPM.Contact" : Return New RDOContactItem()
-            Case "IPM.Task" : Return New RDOTaskItem()
-            Case "IPM.Activity" : Return New RDOJournalItem()
-            Case "IPM.Post" : Return New RDOPostItem()
-            Case "IPM.DistList" : Return New RDODistListItem()
-            Case Else : Return New RDOMail()
+            Case "IPM.Appointment" : item = New RDOAppointmentItem()
+            Case "IPM.Contact" : item = New RDOContactItem()
+            Case "IPM.Task" : item = New RDOTaskItem()
+            Case "IPM.Activity" : item = New RDOJournalItem()
+            Case "IPM.Post" : item = New RDOPostItem()
+            Case "IPM.DistList" : item = New RDODistListItem()
+            Case Else : item = New RDOMail()
         End Select
+        item.MessageClass = messageClass
+        item._Parent = folder
+        Return item
     End Function
 
     ''' <summary>A copy of this item in folder, under itemID, or under the same EntryID when itemID is Nothing.</summary>
@@ -28,7 +33,7 @@ Public Class RDOMail
         copy._props = New Dictionary(Of Integer, Object)(_props)
         copy._attachments = _attachments.Select(Function(a) a.Clone()).ToList()
         If _recurrence IsNot Nothing Then copy._recurrence = _recurrence.Clone()
-        copy.Parent = folder
+        copy._Parent = folder
         If itemID IsNot Nothing Then copy._EntryID = itemID
         Return copy
     End Function

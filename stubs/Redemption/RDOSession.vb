@@ -57,18 +57,18 @@ Public Class RDOStore
 
     Private Sub New()
         Root = New RDOFolder("Top of Personal Folders", rdoItemType.olMailItem, Nothing, Me)
-        AddDefault(rdoDefaultFolders.olFolderDeletedItems, "Deleted Items", rdoItemType.olMailItem)
-        AddDefault(rdoDefaultFolders.olFolderSentMail, "Sent Items", rdoItemType.olMailItem)
-        AddDefault(rdoDefaultFolders.olFolderInbox, "Inbox", rdoItemType.olMailItem)
-        AddDefault(rdoDefaultFolders.olFolderCalendar, "Calendar", rdoItemType.olAppointmentItem)
-        AddDefault(rdoDefaultFolders.olFolderContacts, "Contacts", rdoItemType.olContactItem)
-        AddDefault(rdoDefaultFolders.olFolderJournal, "Journal", rdoItemType.olJournalItem)
-        AddDefault(rdoDefaultFolders.olFolderNotes, "Notes", rdoItemType.olNoteItem)
-        AddDefault(rdoDefaultFolders.olFolderTasks, "Tasks", rdoItemType.olTaskItem)
+        AddDefault(rdoDefaultFolders.olFolderDeletedItems, "Deleted Items")
+        AddDefault(rdoDefaultFolders.olFolderSentMail, "Sent Items")
+        AddDefault(rdoDefaultFolders.olFolderInbox, "Inbox")
+        AddDefault(rdoDefaultFolders.olFolderCalendar, "Calendar")
+        AddDefault(rdoDefaultFolders.olFolderContacts, "Contacts")
+        AddDefault(rdoDefaultFolders.olFolderJournal, "Journal")
+        AddDefault(rdoDefaultFolders.olFolderNotes, "Notes")
+        AddDefault(rdoDefaultFolders.olFolderTasks, "Tasks")
     End Sub
 
-    Private Sub AddDefault(kind As rdoDefaultFolders, name As String, itemType As rdoItemType)
-        DefaultFolders(kind) = Root.Folders.Add(name, itemType)
+    Private Sub AddDefault(kind As rdoDefaultFolders, name As String)
+        DefaultFolders(kind) = Root.Folders.Add(name, kind)
     End Sub
 
     Friend Shared ReadOnly Property Mailbox As RDOStore

@@ -37,7 +37,7 @@ End Class
 ''' </summary>
 Public Class Restriction
     Private ReadOnly _children As New List(Of Restriction)
-    Public Property Kind As RestrictionKind
+    Private ReadOnly Kind As RestrictionKind
     Public Property ulPropTag As Integer
     Public Property lpProp As Object
     Public Property ulFuzzyLevel As ContentFuzzyLevel

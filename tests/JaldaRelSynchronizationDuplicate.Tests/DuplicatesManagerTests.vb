@@ -1,12 +1,11 @@
 ''' <summary>One test a job of FTDuplicatesManager, as a host calls it.</summary>
 Public Class DuplicatesManagerTests
 
-    Private Shared Function NewContact(folder As RDOFolder, mobile As String) As RDOContactItem
-        Return AddItem(folder, "IPM.Contact", Sub(c)
-                                                  c.FirstName = "John"
-                                                  c.LastName = "Smith"
-                                                  c.MobileTelephoneNumber = mobile
-                                              End Sub)
+    Private Shared ReadOnly JohnSmith As Action(Of Object) = Props("FirstName", "John", "LastName", "Smith")
+
+    ''' <summary>A received John Smith with a mobile number, and his twin without it: {received, existing}.</summary>
+    Private Shared Function JohnSmithTwins() As RDOMail()
+        Return NewPair("IPM.Contact", Both(JohnSmith, Props("MobileTelephoneNumber", "555-0199")), JohnSmith)
     End Function
 
     <Fact>
@@ -21,73 +20,55 @@ Public Class DuplicatesManagerTests
         Assert.Equal(appName, FTDuplicatesManager.Title)
         Assert.Equal("Software\braveBex\" & appName & "\default", FTDuplicatesManager.RegistryPathDefault)
         Assert.Same(hidden, FTDuplicatesManager.UpdFolder)
-        Assert.Equal(0S, manager.ManageDuplicates(NewContact(NewFolder(), "")))
+        Assert.Equal(0S, manager.ManageDuplicates(AddItem(NewFolder(), "IPM.Contact", JohnSmith)))
     End Sub
 
     <Fact>
     Public Sub FindDuplicates_HandsBackTheTwinInTheItemsFolderOrTheFolderNamed()
-        Dim folder As RDOFolder = NewFolder()
-        Dim existing As RDOMail = NewContact(folder, "")
-        Dim received As RDOMail = NewContact(folder, "555-0199")
-        Dim elsewhere As RDOMail = NewContact(NewFolder(), "")
+        Dim pair As RDOMail() = JohnSmithTwins()
+        Dim elsewhere As RDOMail = AddItem(NewFolder(), "IPM.Contact", JohnSmith)
         Using manager As FTDuplicatesManager = LoggedOn()
             Dim found As Array = Nothing
-            Assert.Equal(1S, Find(manager, received, found))
-            Assert.Equal(existing.EntryID, CType(found.GetValue(0), RDOMail).EntryID)
+            Assert.Equal(1S, Find(manager, pair(0), found))
+            Assert.Equal(pair(1).EntryID, CType(found.GetValue(0), RDOMail).EntryID)
             Assert.Equal(1, found.Length)
 
             found = Nothing
-            Assert.Equal(1S, manager.FindDuplicates(received, found, elsewhere.Parent.EntryID, elsewhere.Parent.StoreID))
+            Assert.Equal(1S, manager.FindDuplicates(pair(0), found, elsewhere.Parent.EntryID, elsewhere.Parent.StoreID))
             Assert.Equal(elsewhere.EntryID, CType(found.GetValue(0), RDOMail).EntryID)
         End Using
     End Sub
 
     <Fact>
     Public Sub ProceedDuplicates_MergesTheReceivedContactIntoItsTwin()
-        Dim folder As RDOFolder = NewFolder()
-        Dim existing As RDOMail = NewContact(folder, "")
-        Dim received As RDOMail = NewContact(folder, "555-0199")
+        Dim pair As RDOMail() = JohnSmithTwins()
         Using manager As FTDuplicatesManager = LoggedOn()
             Dim found As Array = Nothing
-            Find(manager, received, found)
-            Assert.Equal(2S, manager.ProceedDuplicates(received, CType(found, Object()), FTDuplicatesManager.eUsrSelection.usrMergeItems, "contact-1"))
+            Find(manager, pair(0), found)
+            Assert.Equal("2:existing", Outcome(manager.ProceedDuplicates(pair(0), CType(found, Object()), FTDuplicatesManager.eUsrSelection.usrMergeItems, "contact-1"), pair))
         End Using
-        Assert.Equal({existing.EntryID}, EntryIDs(folder))
-        Assert.Equal("555-0199", CType(folder.Items.Item(1), RDOContactItem).MobileTelephoneNumber)
+        Assert.Equal("555-0199", Reopen(pair(1)).MobileTelephoneNumber)
     End Sub
 
     <Fact>
     Public Sub ManageDuplicates_FindsAndMergesInOneCall()
-        Dim folder As RDOFolder = NewFolder()
-        Dim existing As RDOMail = NewContact(folder, "")
-        Dim received As RDOMail = NewContact(folder, "555-0199")
+        Dim pair As RDOMail() = JohnSmithTwins()
         Using manager As FTDuplicatesManager = LoggedOn()
-            Assert.Equal(2S, manager.ManageDuplicates(received, "", "", FTDuplicatesManager.eUsrSelection.usrMergeItems, "contact-2"))
+            Assert.Equal("2:existing", Outcome(manager.ManageDuplicates(pair(0), "", "", FTDuplicatesManager.eUsrSelection.usrMergeItems, "contact-2"), pair))
         End Using
-        Assert.Equal({existing.EntryID}, EntryIDs(folder))
-        Assert.Equal("555-0199", CType(folder.Items.Item(1), RDOContactItem).MobileTelephoneNumber)
+        Assert.Equal("555-0199", Reopen(pair(1)).MobileTelephoneNumber)
     End Sub
 
     <Theory>
     <InlineData(False)>
     <InlineData(True)>
     Public Sub Merge_UnitesCategoriesWithTheLocaleListSeparator(saveDebugInfo As Boolean)
-        Dim folder As RDOFolder = NewFolder()
-        Dim existing As RDOMail = AddItem(folder, "IPM.Contact", Sub(c)
-                                                                    c.FirstName = "Ann"
-                                                                    c.LastName = "Lee"
-                                                                    c.Categories = "B"
-                                                                End Sub)
-        Dim received As RDOMail = AddItem(folder, "IPM.Contact", Sub(c)
-                                                                    c.FirstName = "Ann"
-                                                                    c.LastName = "Lee"
-                                                                    c.Categories = "A,B"
-                                                                End Sub)
+        Dim pair As RDOMail() = NewPair("IPM.Contact", Both(JohnSmith, Props("Categories", "A,B")), Both(JohnSmith, Props("Categories", "B")))
         IO.File.Delete(LogDir & "Lib4Dups.err")
         Using manager As FTDuplicatesManager = LoggedOn(saveDebugInfo)
-            Assert.Equal(2S, manager.Merge(received, existing))
+            Assert.Equal("2:existing", Outcome(manager.Merge(pair(0), pair(1)), pair))
         End Using
-        Assert.Equal("B,A", folder.Items.Item(1).Categories)
+        Assert.Equal("B,A", Reopen(pair(1)).Categories)
         Assert.False(IO.File.Exists(LogDir & "Lib4Dups.err"))
     End Sub
 
@@ -127,7 +108,7 @@ Public Class DuplicatesManagerTests
 
     <Fact>
     Public Sub CallsBeforeLogOn_Return100WhenLoggingAndThrowOtherwise()
-        Dim item As RDOMail = NewContact(NewFolder(), "")
+        Dim item As RDOMail = AddItem(NewFolder(), "IPM.Contact", JohnSmith)
         Dim found As Array = Nothing, backups As RDOFolder = Nothing
         Using LoggedOn(True)
             Dim notLoggedOn As New FTDuplicatesManager()
