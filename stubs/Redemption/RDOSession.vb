@@ -73,10 +73,8 @@ Public Class RDOStore
 
     Friend Shared ReadOnly Property Mailbox As RDOStore
         Get
-            SyncLock GetType(RDOStore)
-                If _mailbox Is Nothing Then _mailbox = New RDOStore()
-                Return _mailbox
-            End SyncLock
+            If _mailbox Is Nothing Then _mailbox = New RDOStore()
+            Return _mailbox
         End Get
     End Property
 
@@ -90,9 +88,7 @@ Public Class RDOStore
     ''' </summary>
     Friend Function NamedTag(PropSet As String, ID As Object) As Integer
         Dim key As String = UCase(PropSet) & If(TypeOf ID Is String, "|name:" & ID, "|id:" & (CInt(ID) And &HFFFF))
-        SyncLock _namedIds
-            If Not _namedIds.ContainsKey(key) Then _namedIds(key) = &H8000 + _namedIds.Count
-            Return _namedIds(key) << 16
-        End SyncLock
+        If Not _namedIds.ContainsKey(key) Then _namedIds(key) = &H8000 + _namedIds.Count
+        Return _namedIds(key) << 16
     End Function
 End Class
