@@ -9,10 +9,10 @@ Partial Friend Class FTLib4Dups
     Private sTmpID As String
 
     ''' <summary>
-    ''' The company-name arguments are ByVal, so the values chosen below stay inside this call.
+    ''' The company-name arguments are ByRef, so the values chosen below reach the caller.
     ''' Returns False on Nothing input, on any refusing rule and on any exception.
     ''' </summary>
-    Private Function CheckContactsForMerge(oItem1 As Redemption.RDOContactItem, oItem2 As Redemption.RDOContactItem, sItem1CompanyName As String, sItem2CompanyName As String) As Boolean
+    Private Function CheckContactsForMerge(oItem1 As Redemption.RDOContactItem, oItem2 As Redemption.RDOContactItem, ByRef sItem1CompanyName As String, ByRef sItem2CompanyName As String) As Boolean
         CheckContactsForMerge = False
 
         Try

@@ -11,7 +11,12 @@ Public Class MergeRulesTests
 
     <Fact>
     Public Sub CheckContactsForMerge_NeedsBothNamesElseTheSameCompanyElseAnAddress()
-        Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Props("FirstName", "John", "LastName", "Smith"), Props("FirstName", "John", "LastName", "Smith", "CompanyName", "Acme"))))
+        Dim pair As RDOMail() = NewPair("IPM.Contact", Props("FirstName", "John", "LastName", "Smith", "CompanyName", "Initech"), Props("FirstName", "John", "LastName", "Smith", "CompanyName", "Acme"))
+        Assert.Equal("2:existing", Merge(pair))
+        Assert.Equal("Acme", Reopen(pair(1)).CompanyName)
+        pair = NewPair("IPM.Contact", Props("FirstName", "Dora", "LastName", "Eck", "CompanyName", "Eck GmbH"), Props("FirstName", "Dora", "LastName", "Eck"))
+        Assert.Equal("2:existing", Merge(pair))
+        Assert.Equal("Eck GmbH", Reopen(pair(1)).CompanyName)
         Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("FirstName", "John"), Props("FirstName", "John", "LastName", "Smith"))))
         Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Props("CompanyName", "ACME "), Props("Companies", "Acme"))))
         Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("CompanyName", "Acme"), Props("CompanyName", "Initech"))))
