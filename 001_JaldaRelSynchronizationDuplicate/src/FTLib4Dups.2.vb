@@ -543,11 +543,11 @@ Partial Friend Class FTLib4Dups
                     rst = upperflt.add(Redemption.RestrictionKind.RES_PROPERTY)
                     rst.relop = Redemption.PropsRelop.RELOP_LE
                     rst.ulPropTag = &H390040
-                    rst.lpProp = DateAdd(DateInterval.Second, 1, oItem.ReceivedTime.ToUniversalTime)
+                    rst.lpProp = DateAdd(DateInterval.Second, 1, oItem.SentOn.ToUniversalTime)
                     rst = upperflt.add(Redemption.RestrictionKind.RES_PROPERTY)
                     rst.relop = Redemption.PropsRelop.RELOP_GE
                     rst.ulPropTag = &H390040
-                    rst.lpProp = DateAdd(DateInterval.Second, -1, oItem.ReceivedTime.ToUniversalTime)
+                    rst.lpProp = DateAdd(DateInterval.Second, -1, oItem.SentOn.ToUniversalTime)
                 Case "IPM.Task"
                     upperflt = flt.add(Redemption.RestrictionKind.RES_AND)
                     rst = upperflt.add(Redemption.RestrictionKind.RES_CONTENT)

@@ -128,11 +128,12 @@ ExitFunction:
                         sEID = cItem.EntryID
                         ReceivedItem.Delete()
                         If Len(sEntryId) = 0 Then sEntryId = FTHelper.CreateGUID()
+
+                        ' Returns 3 once the received item is deleted; a failed delete moves on,
+                        ' and Conflict runs if every delete fails.
+                        Return 3
                     Catch ex As Exception
                     End Try
-
-                    ' Returns 3 even when deleting the received item failed.
-                    Return 3
                 Next cItem
             Else
                 For Each cItem As Redemption.RDOMail In foundItemsList

@@ -32,9 +32,10 @@ Partial Friend Class FTLib4Dups
 
             oItemsFilter.Restrict()
 
-            ' straight deletion
-            For Each oItem In oItems
+            ' straight deletion, from the last item back, so that no item is skipped
+            For iItem As Integer = oItems.Count To 1 Step -1
                 Try
+                    oItem = oItems.Item(iItem)
                     oItem.Delete()
                 Catch
                 End Try
@@ -128,7 +129,7 @@ Partial Friend Class FTLib4Dups
                 If bFound = False Then
                     LogMerge(oBaseItem, CType(oReceivedItem, RDOMail), FTDuplicatesManager.DebugMode, "Add attachment = " & FirstAttachment.FileName)
                     oBaseItem.Attachments.Add(FirstAttachment)
-                    oBaseItem.Attachments.Item(1).Position = Len(oBaseItem.Body)
+                    oBaseItem.Attachments.Item(oBaseItem.Attachments.Count).Position = Len(oBaseItem.Body)
 
                 End If
             Next
@@ -159,6 +160,9 @@ Partial Friend Class FTLib4Dups
                         iRecurrence = -1
                         iRecurrence2 = -1
                         iRecurrence = oReceivedPattern.RecurrenceType
+                    Catch ex As Exception
+                    End Try
+                    Try
                         iRecurrence2 = oExistingPattern.RecurrenceType
                     Catch ex As Exception
                     End Try
@@ -171,6 +175,9 @@ Partial Friend Class FTLib4Dups
                         iRecurrence = -1
                         iRecurrence2 = -1
                         iRecurrence = oReceivedPattern.RecurrenceType
+                    Catch ex As Exception
+                    End Try
+                    Try
                         iRecurrence2 = oExistingPattern.RecurrenceType
                     Catch ex As Exception
                     End Try

@@ -90,7 +90,7 @@ Partial Friend Class FTLib4Dups
             ' The fallback here is the fax slot OtherFaxNumber, not OtherTelephoneNumber.
             If Len(oOldItem.BusinessFaxNumber) Then
                 If GetNumber(oBaseItem.BusinessFaxNumber, 0) <> GetNumber(oOldItem.BusinessFaxNumber, 0) And _
-                   GetNumber(oBaseItem.OtherTelephoneNumber, 0) <> GetNumber(oOldItem.BusinessFaxNumber, 0) Then
+                   GetNumber(oBaseItem.OtherFaxNumber, 0) <> GetNumber(oOldItem.BusinessFaxNumber, 0) Then
                     If Len(oBaseItem.BusinessFaxNumber) = 0 Then
                         oBaseItem.BusinessFaxNumber = oOldItem.BusinessFaxNumber
                         LogMerge(oBaseItem, oOldItem, FTDuplicatesManager.DebugMode, "Merged BusinessFaxNumber")

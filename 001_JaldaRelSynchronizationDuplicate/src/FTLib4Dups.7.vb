@@ -372,15 +372,15 @@ Partial Class FTLib4Dups
 
                                     target.Save()
 
-                                    ' A failed delete of the received contact is swallowed.
-                                    ' The call still counts as merged and returns 2 after the
-                                    ' target has been saved.
+                                    ' A failed delete of the received contact is logged, and
+                                    ' the call does not count as merged even though the target
+                                    ' has been saved.
                                     Try
                                         Contact.Delete()
-                                    Catch
-
+                                        HasBeenMerged = True
+                                    Catch ex As Exception
+                                        FTErrorLogger.Log(ex)
                                     End Try
-                                    HasBeenMerged = True
 
                                 End If
                             End If

@@ -64,10 +64,11 @@ Partial Friend Class FTLib4Dups
                 Exit Function
             End If
 
-            ' Reached only when both company names are blank.
-            If Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 _
-            And Len(Replace(oItem1.Email1Address, " ", "")) = 0 Or Len(Replace(oItem1.Email1Address, " ", "")) = 0 _
-            And Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email1Address, " ", "")) = 0 Then
+            ' Reached only when both company names are blank. Either item without any address
+            ' stops the merge.
+            If Len(Replace(oItem1.Email1Address, " ", "")) = 0 And Len(Replace(oItem1.Email2Address, " ", "")) = 0 _
+            And Len(Replace(oItem1.Email3Address, " ", "")) = 0 Or Len(Replace(oItem2.Email1Address, " ", "")) = 0 _
+            And Len(Replace(oItem2.Email2Address, " ", "")) = 0 And Len(Replace(oItem2.Email3Address, " ", "")) = 0 Then
                 LogMerge(oItem1, oItem2, FTDuplicatesManager.DebugMode, "Merge rule applied. Do not merge if emails are different and no FirstName or LastName or CompanyName")
                 Exit Function
             End If
@@ -299,8 +300,8 @@ Partial Friend Class FTLib4Dups
 
             Today = Now
 
-            If Len(Today.ToString("AMPM")) Then
-                sDateString = Today.ToString("yyyy_MM_dd_h_m_AMPM")
+            If Len(Today.ToString("tt")) Then
+                sDateString = Today.ToString("yyyy_MM_dd_h_m_tt")
             Else
                 sDateString = Today.ToString("yyyy_MM_dd_HH_mm")
             End If
@@ -316,15 +317,15 @@ Partial Friend Class FTLib4Dups
 
                 If Not ExistingFolder Is Nothing Then
                     ' This call points oFolder at the copy inside ExistingFolder, so the rename
-                    ' and move below act on that copy. If ExistingFolder could not be opened, they
-                    ' act on the merged folder itself. If ExistingFolder already holds a folder of
+                    ' and move below act on that copy. If ExistingFolder could not be opened, the
+                    ' merged folder is left as it is. If ExistingFolder already holds a folder of
                     ' the same name, oFolder becomes Nothing and the rename throws into the catch.
                     CopyOLFolder(oFolder, ExistingFolder)
+
+                    oFolder.Name = sName & "_" & sDateString
+
+                    oFolder.MoveTo(oBackupFolder)
                 End If
-
-                oFolder.Name = sName & "_" & sDateString
-
-                oFolder.MoveTo(oBackupFolder)
             Else
                 ' CopyOLFolder takes oFolder ByRef and points it at the new copy, so the rename
                 ' below gives the copy the timestamp suffix and the merged folder keeps its name.

@@ -17,7 +17,7 @@ Partial Friend Class FTLib4Dups
             Dim duplicates As New List(Of Redemption.RDOMail)
             ' Empty folder and store IDs make FindDuplicates search the received item's own parent
             ' folder.
-            Dim Res As Integer = FindDuplicates(ReceivedItem, duplicates, "", "", UserSelection, sID)
+            Dim Res As Integer = FindDuplicates(ReceivedItem, duplicates, folderID, StoreID, UserSelection, sID)
             If duplicates.Count > 0 Then
                 Return ProceedDuplicates(ReceivedItem, duplicates, UserSelection, sID)
             Else

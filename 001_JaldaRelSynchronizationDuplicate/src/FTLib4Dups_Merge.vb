@@ -23,15 +23,14 @@ Partial Friend Class FTLib4Dups
                 aCategories = Split(oOldItem.Categories, sListSep)
                 If UBound(aCategories) > 0 Then
                     For i = 0 To UBound(aCategories) Step 1
-                        ' A category counts as present when its text appears anywhere in the
-                        ' base list, including inside a longer name.
-                        If InStr(oBaseItem.Categories, aCategories(i)) = 0 Then
-                            oBaseItem.Categories = oBaseItem.Categories & sListSep & aCategories(i)
+                        ' A category counts as present only as a whole entry of the base list.
+                        If InStr(sListSep & oBaseItem.Categories & sListSep, sListSep & aCategories(i) & sListSep) = 0 Then
+                            oBaseItem.Categories = IIf(Len(oBaseItem.Categories), oBaseItem.Categories & sListSep, "") & aCategories(i)
                             bModified = True
                         End If
                     Next i
-                ElseIf InStr(oBaseItem.Categories, aCategories(i)) = 0 Then
-                    oBaseItem.Categories = oBaseItem.Categories & sListSep & aCategories(i)
+                ElseIf InStr(sListSep & oBaseItem.Categories & sListSep, sListSep & aCategories(i) & sListSep) = 0 Then
+                    oBaseItem.Categories = IIf(Len(oBaseItem.Categories), oBaseItem.Categories & sListSep, "") & aCategories(i)
                     bModified = True
                 End If
             End If

@@ -31,13 +31,13 @@ Friend Class FTRegistry
 
             If selectedRegistryLocation = RegistryLocation.CurrentUser Then
                 Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey(key)
-                If regKey Is Nothing Then Return False Else Return True
+                If regKey Is Nothing Then Return False Else regKey.Close() : Return True
             ElseIf selectedRegistryLocation = RegistryLocation.ClassesRoot Then
                 Dim regKey As RegistryKey = Registry.ClassesRoot.OpenSubKey(key)
-                If regKey Is Nothing Then Return False Else Return True
+                If regKey Is Nothing Then Return False Else regKey.Close() : Return True
             Else
                 Dim regKey As RegistryKey = Registry.LocalMachine.OpenSubKey(key)
-                If regKey Is Nothing Then Return False Else Return True
+                If regKey Is Nothing Then Return False Else regKey.Close() : Return True
             End If
 
         Catch ex As Exception
@@ -51,6 +51,8 @@ Friend Class FTRegistry
         Try
             If selectedRegistryLocation = RegistryLocation.CurrentUser Then
                 Registry.CurrentUser.DeleteSubKey(key)
+            ElseIf selectedRegistryLocation = RegistryLocation.ClassesRoot Then
+                Registry.ClassesRoot.DeleteSubKey(key)
             Else
                 Registry.LocalMachine.DeleteSubKey(key)
             End If
@@ -64,9 +66,11 @@ Friend Class FTRegistry
     Public Sub CreateKey(ByVal key As String)
         Try
             If selectedRegistryLocation = RegistryLocation.CurrentUser Then
-                Registry.CurrentUser.CreateSubKey(key)
+                Registry.CurrentUser.CreateSubKey(key).Close()
+            ElseIf selectedRegistryLocation = RegistryLocation.ClassesRoot Then
+                Registry.ClassesRoot.CreateSubKey(key).Close()
             Else
-                Registry.LocalMachine.CreateSubKey(key)
+                Registry.LocalMachine.CreateSubKey(key).Close()
             End If
 
         Catch ex As Exception
@@ -87,6 +91,9 @@ Friend Class FTRegistry
                 ' key is absent, and it also creates any missing parent keys.
                 regKey = Registry.CurrentUser.OpenSubKey(key, True)
                 If regKey Is Nothing Then regKey = Registry.CurrentUser.CreateSubKey(key)
+            ElseIf selectedRegistryLocation = RegistryLocation.ClassesRoot Then
+                regKey = Registry.ClassesRoot.OpenSubKey(key, True)
+                If regKey Is Nothing Then regKey = Registry.ClassesRoot.CreateSubKey(key)
             Else
                 regKey = Registry.LocalMachine.OpenSubKey(key, True)
                 If regKey Is Nothing Then regKey = Registry.LocalMachine.CreateSubKey(key)
@@ -94,6 +101,7 @@ Friend Class FTRegistry
 
             ' If valueObject does not fit valueKind, this throws, and the error is logged.
             regKey.SetValue(valueName, valueObject, valueKind)
+            regKey.Close()
 
         Catch ex As Exception
             FTErrorLogger.Log(ex)
@@ -108,6 +116,8 @@ Friend Class FTRegistry
 
             If selectedRegistryLocation = RegistryLocation.CurrentUser Then
                 regKey = Registry.CurrentUser.OpenSubKey(key, True)
+            ElseIf selectedRegistryLocation = RegistryLocation.ClassesRoot Then
+                regKey = Registry.ClassesRoot.OpenSubKey(key, True)
             Else
                 regKey = Registry.LocalMachine.OpenSubKey(key, True)
             End If
@@ -115,9 +125,10 @@ Friend Class FTRegistry
             If regKey Is Nothing Then Exit Sub '' nie istnieje takowy klucz
             ' DeleteValue throws when the value is missing, so a missing value is checked for
             ' first and the call returns quietly without logging.
-            If regKey.GetValue(valueName) Is Nothing Then Exit Sub
+            If regKey.GetValue(valueName) Is Nothing Then regKey.Close() : Exit Sub
 
             regKey.DeleteValue(valueName)
+            regKey.Close()
 
         Catch ex As Exception
             FTErrorLogger.Log(ex)
@@ -145,6 +156,7 @@ Friend Class FTRegistry
             If regKey Is Nothing Then Return defaultValue
 
             Dim valueAsObject As Object = regKey.GetValue(valueName)
+            regKey.Close()
             If valueAsObject Is Nothing Then Return defaultValue
 
             Return valueAsObject.ToString

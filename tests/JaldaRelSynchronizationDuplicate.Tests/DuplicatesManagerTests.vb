@@ -55,8 +55,13 @@ Public Class DuplicatesManagerTests
         Dim pair As RDOMail() = JohnSmithTwins()
         Using manager As FTDuplicatesManager = LoggedOn()
             Assert.Equal("2:existing", Outcome(manager.ManageDuplicates(pair(0), "", "", FTDuplicatesManager.eUsrSelection.usrMergeItems, "contact-2"), pair))
+            Assert.Equal("555-0199", Reopen(pair(1)).MobileTelephoneNumber)
+
+            pair = JohnSmithTwins()
+            Dim elsewhere As RDOMail = AddItem(NewFolder(), "IPM.Contact", JohnSmith)
+            Assert.Equal(2S, manager.ManageDuplicates(pair(0), elsewhere.Parent.EntryID, elsewhere.Parent.StoreID))
+            Assert.Equal("555-0199", Reopen(elsewhere).MobileTelephoneNumber)
         End Using
-        Assert.Equal("555-0199", Reopen(pair(1)).MobileTelephoneNumber)
     End Sub
 
     <Theory>

@@ -21,7 +21,8 @@ Public Class MergeRulesTests
         Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Props("CompanyName", "ACME "), Props("Companies", "Acme"))))
         Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("CompanyName", "Acme"), Props("CompanyName", "Initech"))))
         Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("CompanyName", "Acme"), Props("JobTitle", "CEO"))))
-        Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Props("HomeTelephoneNumber", "555-0100"), Props("Email1Address", "ann@example.com"))))
+        Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Props("Email1Address", "ann@example.com"), Props("Email2Address", "ann@example.com"))))
+        Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("HomeTelephoneNumber", "555-0100"), Props("Email1Address", "ann@example.com"))))
         Assert.Equal("0:received+existing", Merge(NewPair("IPM.Contact", Props("Email1Address", "ann@example.com"), Props("HomeTelephoneNumber", "555-0100"))))
     End Sub
 
@@ -38,6 +39,9 @@ Public Class MergeRulesTests
         pair = NewPair("IPM.Contact", Both(names, Props("AssistantTelephoneNumber", "222-2222")), Both(names, Props("AssistantTelephoneNumber", "111-1111", "OtherTelephoneNumber", "999-9999")))
         Assert.Equal("9:existing", Merge(pair))
         Assert.Equal("111-1111", Reopen(pair(1)).AssistantTelephoneNumber)
+
+        pair = NewPair("IPM.Contact", Both(names, Props("BusinessFaxNumber", "222-2222")), Both(names, Props("BusinessFaxNumber", "111-1111", "OtherFaxNumber", "222-2222")))
+        Assert.Equal("2:existing", Merge(pair))
     End Sub
 
     <Fact>
@@ -118,6 +122,15 @@ Public Class MergeRulesTests
             Dim folderCopy As RDOFolder = backups.Folders.Item(1)
             Assert.StartsWith(folder.Name & "_", folderCopy.Name)
             Assert.Equal(3, folderCopy.Items.Count)
+
+            ' A backup of the same name exists, and there is no update folder to copy through, as
+            ' for a host that passed no hidden folder to LogOn: the merged folder stays put.
+            folder = NewFolder()
+            Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Both(contact, Props("JobTitle", "CEO")), contact, folder), manager))
+            backups.Folders.Add(folder.Name)
+            GetType(FTDuplicatesManager).GetField("_updFolder", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static).SetValue(Nothing, Nothing)
+            Assert.Equal("2:existing", Merge(NewPair("IPM.Contact", Both(contact, Props("JobTitle", "CTO")), contact, folder), manager))
+            Assert.Equal(TopFolder().EntryID, folder.Parent.EntryID)
         End Using
 
         appName = NewAppName()
