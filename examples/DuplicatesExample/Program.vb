@@ -1,6 +1,6 @@
 ''' <summary>
 ''' Does the host's part: fills the stand-in mailbox, then lets the library find and merge a
-''' received contact and its twin, and sends a pair of mails through part 002's exports.
+''' received contact and its twin, and sends a pair of mails through the exports of unmanaged4dups.
 ''' </summary>
 Module Program
 
