@@ -1,4 +1,3 @@
-Imports System.Runtime.InteropServices
 Imports System.IO
 Partial Friend Class FTLib4Dups
 
@@ -412,14 +411,4 @@ Partial Friend Class FTLib4Dups
         End Try
     End Sub
 
-End Class
-
-''' <summary>
-''' AutoDual exposes these properties to COM clients through a dual interface.
-''' </summary>
-<ClassInterface(ClassInterfaceType.AutoDual)> _
-Public Class FTLocalization
-    Public Property ConflictsFolderName As String
-    Public Property BackupFolderName As String
-    Public Property DuplicateIssuesName As String
 End Class
