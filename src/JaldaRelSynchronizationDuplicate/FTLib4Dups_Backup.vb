@@ -109,7 +109,7 @@ Partial Friend Class FTLib4Dups
     End Sub
     Private Sub Backup(Item As Redemption.RDOMail)
         Try
-            Dim sFolderID As FTFolder = Nothing
+            Dim oFolderEntry As FTFolder = Nothing
             Dim oBackupFolder As Redemption.RDOFolder = Nothing
             Dim MergeFolder As Redemption.RDOFolder = Nothing
             Dim oCopy As Redemption.RDOMail = Nothing
@@ -125,32 +125,32 @@ Partial Friend Class FTLib4Dups
             If IsNothing(_mergedItems) Then
                 _mergedItems = New Dictionary(Of String, FTFolder)
             ElseIf _mergedItems.ContainsKey(MergeFolder.EntryID) Then
-                sFolderID = _mergedItems.Item(MergeFolder.EntryID)
+                oFolderEntry = _mergedItems.Item(MergeFolder.EntryID)
             End If
             '|some trick to make sure I got items from the same folders, not deleted and didn't changed.
-            If sFolderID Is Nothing Then
-                sFolderID = New FTFolder
+            If oFolderEntry Is Nothing Then
+                oFolderEntry = New FTFolder
 
-                sFolderID.EntryID = MergeFolder.EntryID
-                sFolderID.StoreID = MergeFolder.StoreID
+                oFolderEntry.EntryID = MergeFolder.EntryID
+                oFolderEntry.StoreID = MergeFolder.StoreID
             Else
                 ' With the default SafeMergeLimit of 15, calls 1 to 15 for a folder copy the
                 ' single item. Call 16 backs up the whole folder and marks it Backed. Every later
                 ' call for that folder returns here without copying.
-                If sFolderID.Backed Then Exit Sub
+                If oFolderEntry.Backed Then Exit Sub
                 ' Removed before the Add below because Dictionary.Add throws on an existing key.
                 _mergedItems.Remove(MergeFolder.EntryID)
                 ' A non-numeric SafeMergeLimit makes Convert.ToInt32 throw; the outer catch logs
                 ' it and no backup is made.
-                If sFolderID.MergeCount = Convert.ToInt32(FTDuplicatesManager.Registry.GetValue(FTDuplicatesManager.RegistryPathDefault, "SafeMergeLimit", "15")) Then
-                    sFolderID.Backed = True
-                    _mergedItems.Add(sFolderID.EntryID, sFolderID)
+                If oFolderEntry.MergeCount = Convert.ToInt32(FTDuplicatesManager.Registry.GetValue(FTDuplicatesManager.RegistryPathDefault, "SafeMergeLimit", "15")) Then
+                    oFolderEntry.Backed = True
+                    _mergedItems.Add(oFolderEntry.EntryID, oFolderEntry)
                     BackupFolder(MergeFolder)
                     Exit Sub
                 End If
             End If
-            sFolderID.MergeCount = sFolderID.MergeCount + 1
-            _mergedItems.Add(sFolderID.EntryID, sFolderID)
+            oFolderEntry.MergeCount = oFolderEntry.MergeCount + 1
+            _mergedItems.Add(oFolderEntry.EntryID, oFolderEntry)
             'End of trick
             oBackupFolder = GetBackupConflictFolder()
             If oBackupFolder Is Nothing Then Exit Sub
@@ -171,7 +171,7 @@ Partial Friend Class FTLib4Dups
 
             MergeFolder = Nothing
             oBackupFolder = Nothing
-            sFolderID = Nothing
+            oFolderEntry = Nothing
         Catch ex As System.Exception
             FTErrorLogger.Log(ex)
         End Try
@@ -289,7 +289,7 @@ Partial Friend Class FTLib4Dups
             Dim oBackupFolder As Redemption.RDOFolder = Nothing
             Dim BckOldFolder As Redemption.RDOFolder = Nothing
             Dim ExistingFolder As Redemption.RDOFolder = Nothing
-            Dim Today As DateTime
+            Dim dNow As DateTime
             Dim sDateString As String = ""
 
             If (oFolder Is Nothing) Then Exit Sub
@@ -297,12 +297,12 @@ Partial Friend Class FTLib4Dups
             oBackupFolder = GetBackupConflictFolder()
             If oBackupFolder Is Nothing Then Exit Sub
 
-            Today = Now
+            dNow = Now
 
-            If Len(Today.ToString("tt")) Then
-                sDateString = Today.ToString("yyyy_MM_dd_h_m_tt")
+            If Len(dNow.ToString("tt")) Then
+                sDateString = dNow.ToString("yyyy_MM_dd_h_m_tt")
             Else
-                sDateString = Today.ToString("yyyy_MM_dd_HH_mm")
+                sDateString = dNow.ToString("yyyy_MM_dd_HH_mm")
             End If
 
             Dim sName As String = oFolder.Name
@@ -367,7 +367,7 @@ Partial Friend Class FTLib4Dups
         End Try
     End Function
     Private Sub CopyOLFolder(ByRef oFolder As Redemption.RDOFolder, oDestinationFolder As Redemption.RDOFolder)
-        Dim Temp As Short
+        Dim iItemCount As Short
         Dim i As Short
         Dim sFolderName As String
         Dim oUserFolder As Redemption.RDOFolder = Nothing
@@ -396,10 +396,10 @@ Partial Friend Class FTLib4Dups
                 ' Only the items at this level are copied into the new folder; its subfolders are
                 ' not.
                 oNewFolder = oDestinationFolder.Folders.Add(sFolderName, GetFolderType(oFolder))
-                Temp = oFolder.Items.Count
-                ' Temp and i are Short, so a folder with more than 32767 items overflows and the
-                ' catch ends the copy part way.
-                For i = 1 To Temp
+                iItemCount = oFolder.Items.Count
+                ' iItemCount and i are Short, so a folder with more than 32767 items overflows and
+                ' the catch ends the copy part way.
+                For i = 1 To iItemCount
                     oItem = oFolder.Items.Item(i)
 
                     oItem.CopyTo(oNewFolder)

@@ -216,7 +216,7 @@ Partial Friend Class FTLib4Dups
                oReceivedPattern.Occurrences <> oExistingPattern.Occurrences Or
                oReceivedPattern.PatternEndDate <> oExistingPattern.PatternEndDate Or
                oReceivedPattern.PatternStartDate <> oExistingPattern.PatternStartDate Or
-               oReceivedPattern.REgenerate <> oExistingPattern.REgenerate Or
+               oReceivedPattern.Regenerate <> oExistingPattern.Regenerate Or
                oReceivedPattern.StartTime <> oExistingPattern.StartTime Then
                 Return False
             Else

@@ -209,26 +209,26 @@ Partial Friend Class FTLib4Dups
                     ' only needs some equal address in the found list. With equal counts,
                     ' received {a, a, b} therefore matches found {a, b, c}.
                     Case "IPM.DistList"
-                        Dim MembersIsIdented As Boolean = False
+                        Dim MemberFound As Boolean = False
                         Dim FoundList As RDODistListItem = CType(FoundItem, RDODistListItem)
                         Dim ReceivedList As RDODistListItem = CType(ReceivedItem, RDODistListItem)
                         If FoundList.MemberCount = ReceivedList.MemberCount Then
                             For Each ReceivedMember As RDOAddressEntry In ReceivedList.Members
-                                MembersIsIdented = False
+                                MemberFound = False
                                 For Each FoundMember As RDOAddressEntry In FoundList.Members
                                     If StrComp(ReceivedMember.Address, FoundMember.Address, CompareMethod.Text) = 0 Then
-                                        MembersIsIdented = True
+                                        MemberFound = True
                                         Exit For
                                     End If
                                 Next
                                 ' Stops at the first received member with no equal address,
                                 ' leaving the flag False.
-                                If MembersIsIdented = False Then Exit For
+                                If MemberFound = False Then Exit For
                             Next
                             ' Two empty lists never match, because the member loop does not
                             ' run and the flag stays False. A mismatch here moves on to the
                             ' next candidate.
-                            If MembersIsIdented Then Return True
+                            If MemberFound Then Return True
                         End If
 
                     Case Else

@@ -18,35 +18,35 @@ Partial Class FTLib4Dups
                                ByVal foundItemsList As List(Of Redemption.RDOMail), Optional sIdentificator As String = "") As Short
         Try
 
-            ' foundItem and ReceivedClone are typed as Object, so member access on them in the
+            ' foundItem and ReceivedObject are typed as Object, so member access on them in the
             ' mail branch is late bound.
-            Dim foundItem = Nothing, ReceivedClone = Nothing, HasBeenMerged As Boolean
-            Dim sLastModTime As String, sEmail As String, sAccount As String, sNewBusinessCompany As String
+            Dim foundItem = Nothing, ReceivedObject = Nothing, HasBeenMerged As Boolean
+            Dim sLastModTime As String, sTargetCompany As String, sAccount As String, sNewBusinessCompany As String
             Dim MarkAsUnread As Boolean
             sLastModTime = ""
-            sEmail = ""
+            sTargetCompany = ""
             sAccount = ""
             sNewBusinessCompany = ""
             ' A candidate list that is present but empty returns -100 before any item is
             ' touched.
             If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return -100
-            Dim ft As Boolean = False
-            ' ft accumulates across all candidates. A conflict on an earlier candidate still
-            ' leads to Conflict if no later candidate merges.
+            Dim HasAnyConflict As Boolean = False
+            ' HasAnyConflict accumulates across all candidates. A conflict on an earlier
+            ' candidate still leads to Conflict if no later candidate merges.
             For Each foundMail As Redemption.RDOMail In foundItemsList
 
                 Dim HasConflict As Boolean = False
 
-                ' Candidates with a different MessageClass are skipped without setting ft, so
-                ' they never cause a Conflict call on their own.
+                ' Candidates with a different MessageClass are skipped without setting
+                ' HasAnyConflict, so they never cause a Conflict call on their own.
                 If foundMail.MessageClass = ReceivedItem.MessageClass Then
 
 
                     foundItem = foundMail
-                    ' ReceivedClone is assigned the same reference as ReceivedItem, not a
-                    ' copy. Deleting ReceivedClone or any typed alias of it deletes the
+                    ' ReceivedObject is assigned the same reference as ReceivedItem, not a
+                    ' copy. Deleting ReceivedObject or any typed alias of it deletes the
                     ' received item itself.
-                    ReceivedClone = ReceivedItem
+                    ReceivedObject = ReceivedItem
                     Dim sMyEntryID As String
                     sMyEntryID = ReceivedItem.EntryID
                     ' MarkAsUnread is set True here for every matching candidate and nothing
@@ -60,8 +60,8 @@ Partial Class FTLib4Dups
                     Select Case ReceivedItem.MessageClass
                         Case "IPM.Appointment"
                             'Appointment merge
-                            'CAUTION: Don't forget to re-select ReceivedClone and foundItem if you like to resave, since the IDs are changed 
-                            Dim Appointment As Redemption.RDOAppointmentItem = ReceivedClone
+                            'CAUTION: Don't forget to re-select ReceivedObject and foundItem if you like to resave, since the IDs are changed 
+                            Dim Appointment As Redemption.RDOAppointmentItem = ReceivedObject
 
                             Dim target As Redemption.RDOAppointmentItem = foundItem
 
@@ -108,18 +108,18 @@ Partial Class FTLib4Dups
                         Case "IPM.Contact"
 
                             'Contact merge
-                            Dim Contact As Redemption.RDOContactItem = ReceivedClone
+                            Dim Contact As Redemption.RDOContactItem = ReceivedObject
                             Dim target As Redemption.RDOContactItem = foundItem
 
 
-                            If CheckContactsForMerge(target, Contact, sEmail, sNewBusinessCompany) Then
+                            If CheckContactsForMerge(target, Contact, sTargetCompany, sNewBusinessCompany) Then
                                 Backup(foundMail)
 
 
-                                ' The company name is replaced only when sEmail is blank and
-                                ' sNewBusinessCompany is not, after the CheckContactsForMerge
-                                ' call.
-                                If Len(Replace(sEmail, " ", "")) = 0 And Len(Replace(sNewBusinessCompany, " ", "")) <> 0 Then
+                                ' The company name is replaced only when sTargetCompany is
+                                ' blank and sNewBusinessCompany is not, after the
+                                ' CheckContactsForMerge call.
+                                If Len(Replace(sTargetCompany, " ", "")) = 0 And Len(Replace(sNewBusinessCompany, " ", "")) <> 0 Then
                                     'target company will be replaced
                                     target.CompanyName = sNewBusinessCompany
                                     LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Merged Company Name")
@@ -274,7 +274,7 @@ Partial Class FTLib4Dups
                                             Else
                                                 HasConflict = True
                                                 LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Conflict on email " & CStr(iCont))
-                                                ft = True
+                                                HasAnyConflict = True
                                             End If
                                         End If
                                     End If
@@ -286,7 +286,7 @@ Partial Class FTLib4Dups
                                 ' result counts as a conflict.
                                 If MergePhones(Contact, target) = False Then
                                     HasConflict = True
-                                    ft = True
+                                    HasAnyConflict = True
                                 End If
 
 
@@ -305,7 +305,7 @@ Partial Class FTLib4Dups
                                         Else
                                             HasConflict = True
                                             LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Conflict on Business address")
-                                            ft = True
+                                            HasAnyConflict = True
                                         End If
                                     End If
                                 End If
@@ -325,7 +325,7 @@ Partial Class FTLib4Dups
                                         Else
                                             HasConflict = True
                                             LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Conflict on Home address")
-                                            ft = True
+                                            HasAnyConflict = True
                                         End If
                                     End If
                                 End If
@@ -350,7 +350,7 @@ Partial Class FTLib4Dups
                                 If MergeCategories(Contact, target) = False Then
                                     HasConflict = True
                                     LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Conflict on Categories")
-                                    ft = True
+                                    HasAnyConflict = True
                                 End If
 
 
@@ -358,7 +358,7 @@ Partial Class FTLib4Dups
                                 If MergeAttachments(Contact, target, False) = False Then
                                     HasConflict = True
                                     LogMerge(target, Contact, FTDuplicatesManager.DebugMode, "Conflict on Attachments")
-                                    ft = True
+                                    HasAnyConflict = True
                                 End If
 
                                 ' Any conflict in this branch skips both Save and Delete.
@@ -391,29 +391,29 @@ Partial Class FTLib4Dups
                             ' branches back up only after their entry checks pass.
                             Backup(foundMail)
                             'Check attachments 
-                            If Not MergeAttachments(ReceivedClone, foundItem, False) Then HasConflict = True
+                            If Not MergeAttachments(ReceivedObject, foundItem, False) Then HasConflict = True
 
                             'Check High sensitivity
-                            If ReceivedClone.Sensitivity > foundItem.Sensitivity Then
-                                foundItem.Sensitivity = ReceivedClone.Sensitivity
-                                LogMerge(foundItem, ReceivedClone, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
+                            If ReceivedObject.Sensitivity > foundItem.Sensitivity Then
+                                foundItem.Sensitivity = ReceivedObject.Sensitivity
+                                LogMerge(foundItem, ReceivedObject, FTDuplicatesManager.DebugMode, "Merged Sensitivity")
                             End If
 
                             ' Merging Category
-                            If Not MergeCategories(ReceivedClone, foundItem) Then
+                            If Not MergeCategories(ReceivedObject, foundItem) Then
                                 HasConflict = True
                             End If
 
                             'Check High importance
-                            If ReceivedClone.Importance > foundItem.Importance Then
-                                foundItem.Importance = ReceivedClone.Importance
-                                LogMerge(foundItem, ReceivedClone, FTDuplicatesManager.DebugMode, "Merged Importance")
+                            If ReceivedObject.Importance > foundItem.Importance Then
+                                foundItem.Importance = ReceivedObject.Importance
+                                LogMerge(foundItem, ReceivedObject, FTDuplicatesManager.DebugMode, "Merged Importance")
                             End If
 
                             If Len(Replace(Replace(Replace(foundItem.body, vbLf, ""), vbCr, ""), " ", "")) = 0 Then
-                                foundItem.body = ReceivedClone.body
-                                foundItem.BodyFormat = ReceivedClone.BodyFormat
-                                LogMerge(foundItem, ReceivedClone, FTDuplicatesManager.DebugMode, "Merged Notes")
+                                foundItem.body = ReceivedObject.body
+                                foundItem.BodyFormat = ReceivedObject.BodyFormat
+                                LogMerge(foundItem, ReceivedObject, FTDuplicatesManager.DebugMode, "Merged Notes")
                             End If
 
 
@@ -425,12 +425,12 @@ Partial Class FTLib4Dups
                                 foundItem.Save()
 
                                 'Elimino l'elemento originale
-                                ReceivedClone.Delete()
+                                ReceivedObject.Delete()
                                 HasBeenMerged = True
                             End If
 
                         Case "IPM.Activity" 'This is the message class for the journal
-                            Dim Journal As Redemption.RDOJournalItem = ReceivedClone
+                            Dim Journal As Redemption.RDOJournalItem = ReceivedObject
                             Dim target As Redemption.RDOJournalItem = foundItem
                             ' Merging of attachments
                             Backup(foundMail)
@@ -472,7 +472,7 @@ Partial Class FTLib4Dups
                             End If
 
                         Case "IPM.Post"
-                            Dim Post As Redemption.RDOPostItem = ReceivedClone
+                            Dim Post As Redemption.RDOPostItem = ReceivedObject
                             Dim target As Redemption.RDOPostItem = foundItem
 
                             Backup(foundMail)
@@ -508,7 +508,7 @@ Partial Class FTLib4Dups
                             End If
 
                         Case "IPM.Task"
-                            Dim Task As Redemption.RDOTaskItem = ReceivedClone
+                            Dim Task As Redemption.RDOTaskItem = ReceivedObject
                             Dim target As Redemption.RDOTaskItem = foundItem
 
                             ' The task branch backs up before comparing importance, so the
@@ -564,8 +564,8 @@ Partial Class FTLib4Dups
                         Case Else
                             ' Any other message class is logged and counted as a conflict. The
                             ' item is neither backed up nor changed.
-                            LogMerge(foundItem, ReceivedClone, FTDuplicatesManager.DebugMode, "Can't merge, called conflict, MessageClass = " & ReceivedItem.MessageClass)
-                            ft = True
+                            LogMerge(foundItem, ReceivedObject, FTDuplicatesManager.DebugMode, "Can't merge, called conflict, MessageClass = " & ReceivedItem.MessageClass)
+                            HasAnyConflict = True
                     End Select
                 End If
                 ' HasBeenMerged is never reset inside the loop. The first successful merge
@@ -583,7 +583,7 @@ Partial Class FTLib4Dups
 
             ' Conflict is reached only when no candidate merged and at least one conflict was
             ' recorded. Its return value becomes the result of Merge.
-            If ft Then Return Conflict(ReceivedItem, foundItemsList, sIdentificator)
+            If HasAnyConflict Then Return Conflict(ReceivedItem, foundItemsList, sIdentificator)
 
         Catch ex As Exception
             ' After logging, the function returns 0. That is the same value as when nothing

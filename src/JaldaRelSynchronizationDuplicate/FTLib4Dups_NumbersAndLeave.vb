@@ -37,7 +37,7 @@ ExitFunction:
     ''' </summary>
     Private Function FormatPhoneNumber(sNumber As String, iSep As Short, index As Short) As String
         Try
-            Dim sAddress As String = ""
+            Dim sFormatted As String = ""
             If Len(sNumber) = 0 Or index = 0 Then
                 Return sNumber
             End If
@@ -45,35 +45,35 @@ ExitFunction:
                 Case 1
                     ' " "
                     If index = 1 Then
-                        sAddress = " " & sNumber
+                        sFormatted = " " & sNumber
                     Else
-                        sAddress = Left(sNumber, index - 1) & " " & Mid(sNumber, index)
+                        sFormatted = Left(sNumber, index - 1) & " " & Mid(sNumber, index)
                     End If
                 Case 2
                     ' "-"
                     If index = 1 Then
-                        sAddress = "-" & sNumber
+                        sFormatted = "-" & sNumber
                     Else
-                        sAddress = Left(sNumber, index - 1) & "-" & Mid(sNumber, index)
+                        sFormatted = Left(sNumber, index - 1) & "-" & Mid(sNumber, index)
                     End If
                 Case 3
                     '"."
                     If index = 1 Then
-                        sAddress = "." & sNumber
+                        sFormatted = "." & sNumber
                     Else
-                        sAddress = Left(sNumber, index - 1) & "." & Mid(sNumber, index)
+                        sFormatted = Left(sNumber, index - 1) & "." & Mid(sNumber, index)
                     End If
                 Case 4
                     ' ")"
                     If index = 1 Then
-                        sAddress = ")" & sNumber
+                        sFormatted = ")" & sNumber
                     Else
-                        sAddress = Left(sNumber, index - 1) & ")" & Mid(sNumber, index)
+                        sFormatted = Left(sNumber, index - 1) & ")" & Mid(sNumber, index)
                     End If
                 Case Else
-                    sAddress = sNumber
+                    sFormatted = sNumber
             End Select
-            Return sAddress
+            Return sFormatted
         Catch exception As Exception
             FTErrorLogger.Log(exception)
             Return sNumber

@@ -15,7 +15,7 @@ Public Class RDORecurrencePattern
     Public Property Occurrences As Integer
     Public Property PatternEndDate As Date
     Public Property PatternStartDate As Date
-    Public Property REgenerate As Boolean
+    Public Property Regenerate As Boolean
     Public Property StartTime As Date
 
     Friend Function Clone() As RDORecurrencePattern
