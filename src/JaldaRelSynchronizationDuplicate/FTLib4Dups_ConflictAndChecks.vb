@@ -40,9 +40,6 @@ Partial Friend Class FTLib4Dups
                 Catch
                 End Try
             Next
-            Try
-            Catch
-            End Try
 
             ' Move returns the item in its new folder, and later writes must go to that object.
             ReceivedItem = ReceivedItem.Move(oFolder)
@@ -127,7 +124,7 @@ Partial Friend Class FTLib4Dups
                     End If
                 Next
                 If bFound = False Then
-                    LogMerge(oBaseItem, CType(oReceivedItem, RDOMail), FTDuplicatesManager.DebugMode, "Add attachment = " & FirstAttachment.FileName)
+                    LogMerge(oBaseItem, oReceivedItem, FTDuplicatesManager.DebugMode, "Add attachment = " & FirstAttachment.FileName)
                     oBaseItem.Attachments.Add(FirstAttachment)
                     oBaseItem.Attachments.Item(oBaseItem.Attachments.Count).Position = Len(oBaseItem.Body)
 

@@ -21,9 +21,8 @@ Partial Class FTLib4Dups
             ' foundItem and ReceivedObject are typed as Object, so member access on them in the
             ' mail branch is late bound.
             Dim foundItem = Nothing, ReceivedObject = Nothing, HasBeenMerged As Boolean
-            Dim sLastModTime As String, sTargetCompany As String, sAccount As String, sNewBusinessCompany As String
+            Dim sTargetCompany As String, sAccount As String, sNewBusinessCompany As String
             Dim MarkAsUnread As Boolean
-            sLastModTime = ""
             sTargetCompany = ""
             sAccount = ""
             sNewBusinessCompany = ""
@@ -47,8 +46,6 @@ Partial Class FTLib4Dups
                     ' copy. Deleting ReceivedObject or any typed alias of it deletes the
                     ' received item itself.
                     ReceivedObject = ReceivedItem
-                    Dim sMyEntryID As String
-                    sMyEntryID = ReceivedItem.EntryID
                     ' MarkAsUnread is set True here for every matching candidate and nothing
                     ' clears it. Every saved target is therefore marked unread.
                     MarkAsUnread = True
@@ -496,10 +493,6 @@ Partial Class FTLib4Dups
                             ' The post branch never sets UnRead. The saved post keeps whatever
                             ' read state target already had.
                             If Not HasConflict Then
-                                If MarkAsUnread Then
-                                End If
-
-
                                 target.Save()
 
                                 'Elimino l'elemento originale
@@ -571,12 +564,6 @@ Partial Class FTLib4Dups
                 ' HasBeenMerged is never reset inside the loop. The first successful merge
                 ' ends the call here, and the remaining candidates are not examined.
                 If HasBeenMerged Then
-                    If MarkAsUnread Then
-                        Try
-                        Catch
-                        End Try
-                    End If
-
                     Return 2
                 End If
             Next

@@ -121,13 +121,10 @@ ExitFunction:
             If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then
                 Exit Try
             End If
-            Dim sEID As String, sEntryId As String
             If bLeaveExisting Then
                 For Each cItem As Redemption.RDOMail In foundItemsList
                     Try
-                        sEID = cItem.EntryID
                         ReceivedItem.Delete()
-                        If Len(sEntryId) = 0 Then sEntryId = FTHelper.CreateGUID()
 
                         ' Returns 3 once the received item is deleted; a failed delete moves on,
                         ' and Conflict runs if every delete fails.
@@ -139,7 +136,6 @@ ExitFunction:
                 For Each cItem As Redemption.RDOMail In foundItemsList
                     ' A failed delete here is not caught per item, so it is logged and 0 is
                     ' returned.
-                    sEID = cItem.EntryID
                     cItem.Delete()
 
                     Return 4
