@@ -49,7 +49,7 @@ Partial Friend Class FTLib4Dups
                 GetFilter(ReceivedItem, tf)
                 If tf Is Nothing Then
                     FTErrorLogger.LogInfo("Filter is nothing")
-                    Return 0 ' INF_NODUPLICATES
+                    Return INF_NODUPLICATES
                 End If
                 ' After Restrict, rItems.Count and the loop below see only the items matching the
                 ' filter that GetFilter built.
@@ -79,7 +79,7 @@ Partial Friend Class FTLib4Dups
         Catch ex As Exception
             FTErrorLogger.Log(ex)
         End Try
-        ' A Nothing item or an exception also yields 0, the INF_NODUPLICATES value.
-        Return 0
+        ' A Nothing item or an exception also yields INF_NODUPLICATES.
+        Return INF_NODUPLICATES
     End Function
 End Class

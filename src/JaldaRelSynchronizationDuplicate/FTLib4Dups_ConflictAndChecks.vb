@@ -14,7 +14,7 @@ Partial Friend Class FTLib4Dups
 
         Try
             oFolder = Nothing
-            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return -100
+            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return ERR_UNKNOWN
 
             oFolder = GetBackupConflictFolder(False, False)
             If oFolder Is Nothing Then Exit Try
@@ -64,7 +64,7 @@ Partial Friend Class FTLib4Dups
             If System.Runtime.InteropServices.Marshal.IsComObject(oUtil) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oUtil)
             If System.Runtime.InteropServices.Marshal.IsComObject(oRestrictionList) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestrictionList)
             If System.Runtime.InteropServices.Marshal.IsComObject(oRestriction) Then System.Runtime.InteropServices.Marshal.ReleaseComObject(oRestriction)
-            Return 9
+            Return INF_CONFLICT
         Catch ex As Exception
             FTErrorLogger.Log(ex)
         End Try

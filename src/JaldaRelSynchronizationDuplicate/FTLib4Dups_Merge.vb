@@ -55,7 +55,7 @@ Partial Friend Class FTLib4Dups
             If (IsIdenticalItems(ReceivedItem, foundItemsList) = True) Then
                 '20220827 - correction for thunderbird ?
                 LeaveItem(ReceivedItem, foundItemsList, True, sIdentificator)
-                Return 1
+                Return INF_IDENTICAL
             End If
 
             Select Case UserSelection

@@ -28,7 +28,7 @@ Partial Class FTLib4Dups
             sNewBusinessCompany = ""
             ' A candidate list that is present but empty returns -100 before any item is
             ' touched.
-            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return -100
+            If ReceivedItem Is Nothing Or foundItemsList.Count = 0 Then Return ERR_UNKNOWN
             Dim HasAnyConflict As Boolean = False
             ' HasAnyConflict accumulates across all candidates. A conflict on an earlier
             ' candidate still leads to Conflict if no later candidate merges.
@@ -564,7 +564,7 @@ Partial Class FTLib4Dups
                 ' HasBeenMerged is never reset inside the loop. The first successful merge
                 ' ends the call here, and the remaining candidates are not examined.
                 If HasBeenMerged Then
-                    Return 2
+                    Return FTDuplicatesManager.eUsrSelection.usrMergeItems
                 End If
             Next
 

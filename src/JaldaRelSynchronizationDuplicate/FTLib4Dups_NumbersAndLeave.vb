@@ -97,14 +97,14 @@ ExitFunction:
                         Else
                             cItem.Delete()
                         End If
-                        Return 7
+                        Return FTDuplicatesManager.eUsrSelection.usrLeaveOlderItem
                     Else
                         If ReceivedItem.LastModificationTime < cItem.LastModificationTime Then
                             ReceivedItem.Delete()
                         Else
                             cItem.Delete()
                         End If
-                        Return 8
+                        Return FTDuplicatesManager.eUsrSelection.usrLeaveNewerItem
                     End If
                 Catch ex As Exception
                 End Try
@@ -128,7 +128,7 @@ ExitFunction:
 
                         ' Returns 3 once the received item is deleted; a failed delete moves on,
                         ' and Conflict runs if every delete fails.
-                        Return 3
+                        Return FTDuplicatesManager.eUsrSelection.usrLeaveExistingItem
                     Catch ex As Exception
                     End Try
                 Next cItem
@@ -138,7 +138,7 @@ ExitFunction:
                     ' returned.
                     cItem.Delete()
 
-                    Return 4
+                    Return FTDuplicatesManager.eUsrSelection.usrLeaveReceivedItem
 
                 Next cItem
             End If
