@@ -335,12 +335,10 @@ Public Class FTDuplicatesManager
         Me.disposedValue = True
     End Sub
 
-#Region " IDisposable Support "
     Public Sub Dispose() Implements IDisposable.Dispose
         Dispose(True)
         GC.SuppressFinalize(Me)
     End Sub
-#End Region
 
 #End Region
 

@@ -23,13 +23,13 @@ Friend Class FTErrorLogger
     ''' </summary>
     Public Shared Sub Log(ByVal ex As Exception)
         If SaveDebugInfo = True Then
-            LogMerge(ex)
+            LogError(ex)
         Else
             Throw ex
         End If
     End Sub
 
-    Private Shared Sub LogMerge(ByVal ex As Exception)
+    Private Shared Sub LogError(ByVal ex As Exception)
         Try
             ' PersonalDir is used as a plain prefix, so it must end with a separator, e.g.
             ' "C:\Logs\" gives "C:\Logs\Lib4Dups.err".
