@@ -1,21 +1,8 @@
-Imports System.Text
 Imports System.Collections.Generic
 
 Friend Class FTHelper
 
     Private Const LOCALE_SLIST As Short = 12
-
-    ''' <summary>
-    ''' Wraps the default 36-character GUID text in braces, giving 38 characters, e.g. "{...-...}".
-    ''' </summary>
-    Public Shared Function CreateGUID() As String
-        Dim sb As New StringBuilder()
-        sb.Append("{")
-        sb.Append(Guid.NewGuid().ToString())
-        sb.Append("}")
-
-        Return sb.ToString()
-    End Function
 
     ''' NOTE: Get locale list separator used to build and presorted FFs
     Public Shared Function GetListSep() As String
